@@ -256,7 +256,7 @@ Public Class TBLicenseTool
 
         Try
             regKey0 = regVal.OpenSubKey("S-1-5-18\Software\GalriMex\TB_License\" & fam, False)
-            retVal = CStr(regKey0.GetValue("LicId"))
+            retVal = CStr(regKey0.GetValue("LicId", ""))
             regKey0.Close()
             regKey0 = Nothing
             Return retVal
@@ -360,13 +360,13 @@ Public Class TBLicenseTool
 
         Catch ex As Exception
 
-            regKey1 = regVal.CreateSubKey("Software\GalriMex\TB_License\" & fam)
+            regKey1 = regVal.CreateSubKey("S-1-5-18\Software\GalriMex\TB_License\" & fam)
             regKey1.Flush()
             regKey1.Close()
 
             regKey1 = Nothing
 
-            regKey2 = regVal.OpenSubKey("Software\GalriMex\TB_License\" & fam, True)
+            regKey2 = regVal.OpenSubKey("S-1-5-18\Software\GalriMex\TB_License\" & fam, True)
 
             regKey2.SetValue("LicName", licName)
             regKey2.SetValue("LicId", licId)
