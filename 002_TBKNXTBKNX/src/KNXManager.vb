@@ -369,6 +369,7 @@ Public Class KNXManager
         Case "KNX_TIME"
           cmdTime(devrec, command)
       End Select
+      Return True
     Catch ex As Exception
     End Try
   End Function
@@ -630,7 +631,7 @@ Public Class KNXManager
               ' 3000 + 5000 = 8000 ms. Setting retstring to "-" keeps the start bit from being
               ' sent again.
               tid.Interval = (tid.Interval - sw.ElapsedMilliseconds) + Val(addressVal(0)) * 1000
-              sw.Reset()
+              sw.Restart()
               tid.Start()
             End If
           End If
@@ -654,7 +655,7 @@ Public Class KNXManager
               retstring = "-"
               tid.Stop()
               tid.Interval = (tid.Interval - sw.ElapsedMilliseconds) + Val(addressVal(0)) * 1000
-              sw.Reset()
+              sw.Restart()
               tid.Start()
             End If
           End If
@@ -1089,7 +1090,7 @@ Public Class KNXManager
   ''' </summary>
   Private Sub tid_Shades(ByVal sender As Object, ByVal e As Timers.ElapsedEventArgs)
     tid.Stop()
-    sw.Stop()
+    sw.Reset()
     RemoveHandler tid.Elapsed, AddressOf tid_Shades
     tid.Enabled = False
     sendToKNX("unknown", saveAddr, "0", True)
