@@ -160,9 +160,9 @@ Namespace EmbeddedAutomation.mServer.Api
         End Function
 
         ''' <summary>Parses "SET heat cool hvacMode fanMode"; -999 leaves a setpoint unchanged.</summary>
-        Public Shared Function GetThermostatSettings(command As String) As EmbeddedAutomation.mHome.Api.IThermostatSettings
+        Public Shared Function GetThermostatSettings(command As String) As IThermostatSettings
             Dim word = command.Split({" "c}, StringSplitOptions.RemoveEmptyEntries)
-            Return New EmbeddedAutomation.mHome.Api.ThermostatSettings With {
+            Return New ThermostatSettings With {
                 .HeatSp = Val(word(1)), .CoolSp = Val(word(2)),
                 .HvacMode = [Enum].Parse(GetType(EHvacMode), word(3)), .FanMode = [Enum].Parse(GetType(EFanMode), word(4))}
         End Function
