@@ -166,6 +166,7 @@ Public Class KNXManagerTests
         Send(audio, "PLAY", "STOP", "BRIGHT", "DIM", "DIM", "PREV", "NEXT")
         Assert.Equal({"15/7/1 1", "15/7/1 0", "15/7/1 153", "15/7/1 128", "15/7/1 102", "15/7/1 0", "15/7/1 1"}, telegrams)
         Assert.Equal(40, audio.Level)
+        Assert.False(driver.SendCommand(Add("KNX_AUDIO1", "no play address", "15/7/1"), "PLAY", 1))
     End Sub
 
     <Fact>

@@ -29,7 +29,7 @@ Public Class KNXManager
   ''' </summary>
   Private shadeDir As Integer
   ''' <summary>
-  ''' Measures time since a shade step started, used to extend the timer.
+  ''' Measures time since the running shade step started or was last extended, used to extend the timer.
   ''' </summary>
   Private sw As New Stopwatch
 
@@ -345,7 +345,7 @@ Public Class KNXManager
   ''' </remarks>
   Public Overrides Function SendCommand(ByVal devrec As AbstractDevice, ByVal command As String, ByVal repeatCount As Integer) As Boolean
     ' Commands are routed by module. Exceptions from a handler are caught here and not passed to
-    ' the server.
+    ' the server, which is then told False.
     Try
       Select Case devrec.Module
         Case "KNX_BINSW"
