@@ -222,6 +222,14 @@ Public Class KNXManager
   Protected Overrides Sub InternalShutdown()
     Me.State = EAdapterState.Disconnecting
 
+    ' Stops the shade step and thermostat timers so nothing is sent after the close; a new step
+    ' starts the shade timer again and InternalStartup creates a new thermostat timer.
+    tid.Stop()
+    sw.Reset()
+    RemoveHandler tid.Elapsed, AddressOf tid_Shades
+    If thermoTidOn Then thermoTid.Stop()
+    thermoTidOn = False
+
     Try
       Dim retmsg As String = knx_con.close()
       SrvUtil.LogDebug("KNX connection: " & retmsg)
@@ -344,7 +352,7 @@ Public Class KNXManager
   ''' set the new value in the device record.
   ''' </remarks>
   Public Overrides Function SendCommand(ByVal devrec As AbstractDevice, ByVal command As String, ByVal repeatCount As Integer) As Boolean
-    ' Commands are routed by module. Exceptions from a handler are caught here and not passed to
+    ' Commands are routed by module. Exceptions from a handler are caught and logged here, not passed to
     ' the server, which is then told False.
     Try
       Select Case devrec.Module
@@ -371,6 +379,7 @@ Public Class KNXManager
       End Select
       Return True
     Catch ex As Exception
+      SrvUtil.LogDebug("KNX command: " & ex.Message & " for device [" & devrec.Name & "]")
     End Try
   End Function
 
@@ -616,7 +625,7 @@ Public Class KNXManager
             shadeDir = 0
             saveAddr = addressVal(1)
             ' The handler is attached only while the timer is idle and detached again in
-            ' tid_Shades, so at most one copy is attached at a time.
+            ' tid_Shades or InternalShutdown, so at most one copy is attached at a time.
             AddHandler tid.Elapsed, AddressOf tid_Shades
             tid.Interval = Val(addressVal(0)) * 1000
             tid.Enabled = True
