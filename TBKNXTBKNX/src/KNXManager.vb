@@ -95,13 +95,10 @@ Public Class KNXManager
   ''' class.
   ''' </remarks>
   Protected Overrides Sub InternalSetParams()
-    Dim iTimeout As Integer
-
     ' fetch response timeout parameter
     _iTimeout = Me.GetParamInt("ResponseTimeout", DEF_RESP_TIMEOUT)
     ' Accepted range is 0 to MAX_RESP_TIMEOUT ms; a value outside it is reported in the log.
-    iTimeout = If(_iTimeout >= 0 AndAlso _iTimeout <= MAX_RESP_TIMEOUT, 0, 1)
-    If iTimeout <> 0 Then SrvUtil.LogError(String.Format("{0}: invalid response timeout parameter; reset to default.", Me.PluginName))
+    If _iTimeout < 0 OrElse _iTimeout > MAX_RESP_TIMEOUT Then SrvUtil.LogError(String.Format("{0}: invalid response timeout parameter; reset to default.", Me.PluginName))
   End Sub
 #End Region
 
