@@ -985,7 +985,7 @@ Public Class KNXManager
           ' Bus temperatures are converted to Fahrenheit when the scale is Celsius, matching the
           ' conversion done in cmdThermostat before sending.
           If mcon.TempScale = ETemperatureScale.Celsius Then
-            mcon.CurrentTemp = SrvUtil.ConvertToFahrenheit(CType(data, Double))
+            mcon.CurrentTemp = SrvUtil.ConvertToFahrenheit(data)
           Else
             mcon.CurrentTemp = data
           End If
@@ -997,7 +997,7 @@ Public Class KNXManager
         End If
         If data <> -999.0 Then
           If mcon.TempScale = ETemperatureScale.Celsius Then
-            mcon.HeatSpTemp = SrvUtil.ConvertToFahrenheit(CType(data, Double))
+            mcon.HeatSpTemp = SrvUtil.ConvertToFahrenheit(data)
           Else
             mcon.HeatSpTemp = data
           End If
@@ -1009,7 +1009,7 @@ Public Class KNXManager
         End If
         If data <> -999.0 Then
           If mcon.TempScale = ETemperatureScale.Celsius Then
-            mcon.CoolSpTemp = SrvUtil.ConvertToFahrenheit(CType(data, Double))
+            mcon.CoolSpTemp = SrvUtil.ConvertToFahrenheit(data)
           Else
             mcon.CoolSpTemp = data
           End If
