@@ -750,12 +750,11 @@ Public Class KNXManager
   Private Sub cmdTime(ByVal devrec As AbstractDevice, ByVal command As String)
     Select Case command
       Case "SEND"
-        ' This local Date shadows the shade timer field of the same name inside this method.
-        Dim tid As Date = Now
+        Dim sendTime As Date = Now
         ' Date goes to Address as DPT 11.001 and time to Options item 0 as DPT 10.001, from text
         ' such as "Monday, 9.5:7".
-        sendToKNX(devrec.Name, devrec.Address, knx_convert.toDPT("11.001", tid.Date), False)
-        sendToKNX(devrec.Name, devrec.Options.Split("|")(0), knx_convert.toDPT("10.001", tid.DayOfWeek.ToString & ", " & tid.Hour & "." & tid.Minute & ":" & tid.Second), False)
+        sendToKNX(devrec.Name, devrec.Address, knx_convert.toDPT("11.001", sendTime.Date), False)
+        sendToKNX(devrec.Name, devrec.Options.Split("|")(0), knx_convert.toDPT("10.001", sendTime.DayOfWeek.ToString & ", " & sendTime.Hour & "." & sendTime.Minute & ":" & sendTime.Second), False)
     End Select
   End Sub
 
